@@ -8,7 +8,6 @@ Imports System.IO
 ''' </summary>
 Public Class GcfBlockWriter
     Public ReadOnly Path As String = IO.Path.GetTempFileName()
-    Private ReadOnly blocks As New MemoryStream()
 
     ''' <summary>The value of an id written in base 36, as "STN1".</summary>
     Public Shared Function Id(ByVal text As String) As UInteger
@@ -35,8 +34,9 @@ Public Class GcfBlockWriter
             PutBig(b, 20 + k * (4 \ compression), samples(k) - samples(k - 1), 4 \ compression)
         Next
         PutBig(b, 20 + records * 4, samples(samples.Length - 1), 4)
-        blocks.Write(b, 0, 1024)
-        File.WriteAllBytes(Path, blocks.ToArray())
+        Using f As New FileStream(Path, FileMode.Append)
+            f.Write(b, 0, 1024)
+        End Using
     End Sub
 
     Private Shared Sub PutBig(ByVal b() As Byte, ByVal at As Integer, ByVal value As Long, ByVal width As Integer)
