@@ -311,8 +311,8 @@ oops:
     End Sub
 
     ''' <summary>
-    ''' Reads only the first block's ids and rate code. There is no error handling, so a read
-    ''' failure reaches the caller.
+    ''' Reads only the first block's ids and rate code. A read failure closes the file and
+    ''' reaches the caller.
     ''' </summary>
     Public Sub ReadGCFsysinfo(ByVal inFile As String, ByRef system_id As String, _
         ByRef stream_id As String, ByRef SPS As Single)
@@ -323,38 +323,41 @@ oops:
         Dim docDate As Date, i As Integer, j As Integer, MN As Integer, DY As Integer, HR As Integer, SC As Single, YR As Integer, L1 As Long, a As Integer, N32 As Integer, N8 As SByte, N16 As Short, ijk2 As Long, flen As Long
         Dim DTSMP As Double, DSMP As Single, NBIT As Integer, Gap As Integer
 
-        fs.Seek(0, SeekOrigin.Begin)
-        Dim system_idC As UInt32 = r.ReadUInt32
-        Dim stream_idC As Int32 = r.ReadInt32
-        system_id = get_36_stringU(system_idC)
-        stream_id = get_36_string(stream_idC)
-        fs.Seek(13, SeekOrigin.Begin)
-        swapBytes(0) = r.ReadByte()
-        SPS = Asc(Chr(swapBytes(0)))
-        Select Case SPS
-            Case 171
-                SPS = 400
-            Case 174
-                SPS = 500
-            Case 176
-                SPS = 1000
-            Case 179
-                SPS = 2000
-            Case 181
-                SPS = 4000
-            Case 157
-                SPS = 0.1
-            Case 161
-                SPS = 0.125
-            Case 162
-                SPS = 0.2
-            Case 164
-                SPS = 0.25
-            Case 167
-                SPS = 0.5
-        End Select
-        r.Close()
-        fs.Close()
+        Try
+            fs.Seek(0, SeekOrigin.Begin)
+            Dim system_idC As UInt32 = r.ReadUInt32
+            Dim stream_idC As Int32 = r.ReadInt32
+            system_id = get_36_stringU(system_idC)
+            stream_id = get_36_string(stream_idC)
+            fs.Seek(13, SeekOrigin.Begin)
+            swapBytes(0) = r.ReadByte()
+            SPS = Asc(Chr(swapBytes(0)))
+            Select Case SPS
+                Case 171
+                    SPS = 400
+                Case 174
+                    SPS = 500
+                Case 176
+                    SPS = 1000
+                Case 179
+                    SPS = 2000
+                Case 181
+                    SPS = 4000
+                Case 157
+                    SPS = 0.1
+                Case 161
+                    SPS = 0.125
+                Case 162
+                    SPS = 0.2
+                Case 164
+                    SPS = 0.25
+                Case 167
+                    SPS = 0.5
+            End Select
+        Finally
+            r.Close()
+            fs.Close()
+        End Try
     End Sub
 
     Private Function get_36_string(ByVal inVal As Int32)
@@ -465,7 +468,7 @@ oops:
 
         LEAP = 0
         If YearY Mod 4 = 0 Then LEAP = 1
-        YR1 = YearY / 4 - LEAP
+        YR1 = Int(YearY / 4) - LEAP
         MSECS = YR1 * 366 + (YearY - YR1) * 365
         MSECS = MSECS * 60 * 60 * 24
 

@@ -113,6 +113,16 @@ Public Class ComClassGCFTests
         Assert.Equal(10, x.GapSMP)
     End Sub
 
+    <Fact>
+    Public Sub BlocksAcrossYearEndLeaveNoGap()
+        Dim w As New GcfBlockWriter()
+        w.AddBlock("SYS1", "ANKAZ2", New Date(2023, 12, 31, 23, 59, 59), 10, 1, Enumerable.Range(0, 10).ToArray())
+        w.AddBlock("SYS1", "ANKAZ2", New Date(2024, 1, 1), 10, 1, Enumerable.Range(10, 10).ToArray())
+        Dim x As Reading = Read(w.Path, New Date(2023, 12, 31, 23, 59, 59), 2)
+        Assert.Equal(Enumerable.Range(0, 20).ToArray(), x.Samples)
+        Assert.Equal(0, x.GapSMP)
+    End Sub
+
     ''' <summary>
     ''' The rate-0 block is passed over without taking its time, so the block after it at the same
     ''' time is read, and the block at T0 + 3 s ends the scan before the one at T0 + 2 s.
