@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class ComClassGCFTests
-    Private Shared ReadOnly T0 As New Date(2020, 3, 1, 12, 34, 56)
+    Private Const T0 As Date = #3/1/2020 12:34:56 PM#
 
     ''' <summary>What ReadGCF hands back through its ByRef arguments.</summary>
     Private Class Reading
@@ -18,11 +18,11 @@ Public Class ComClassGCFTests
         Return x
     End Function
 
-    ''' <summary>A file of two blocks a second apart from T0, each of ten samples at 10 sps.</summary>
-    Private Shared Function TwoSecondFile() As GcfBlockWriter
+    ''' <summary>A file of two blocks a second apart from start, each of ten samples at 10 sps.</summary>
+    Private Shared Function TwoSecondFile(Optional ByVal start As Date = T0) As GcfBlockWriter
         Dim w As New GcfBlockWriter()
-        w.AddBlock("SYS1", "ANKAZ2", T0, 10, 1, Enumerable.Range(0, 10).ToArray())
-        w.AddBlock("SYS1", "ANKAZ2", T0.AddSeconds(1), 10, 1, Enumerable.Range(10, 10).ToArray())
+        w.AddBlock("SYS1", "ANKAZ2", start, 10, 1, Enumerable.Range(0, 10).ToArray())
+        w.AddBlock("SYS1", "ANKAZ2", start.AddSeconds(1), 10, 1, Enumerable.Range(10, 10).ToArray())
         Return w
     End Function
 
@@ -115,10 +115,8 @@ Public Class ComClassGCFTests
 
     <Fact>
     Public Sub BlocksAcrossYearEndLeaveNoGap()
-        Dim w As New GcfBlockWriter()
-        w.AddBlock("SYS1", "ANKAZ2", New Date(2023, 12, 31, 23, 59, 59), 10, 1, Enumerable.Range(0, 10).ToArray())
-        w.AddBlock("SYS1", "ANKAZ2", New Date(2024, 1, 1), 10, 1, Enumerable.Range(10, 10).ToArray())
-        Dim x As Reading = Read(w.Path, New Date(2023, 12, 31, 23, 59, 59), 2)
+        Dim yearEnd As New Date(2023, 12, 31, 23, 59, 59)
+        Dim x As Reading = Read(TwoSecondFile(yearEnd).Path, yearEnd, 2)
         Assert.Equal(Enumerable.Range(0, 20).ToArray(), x.Samples)
         Assert.Equal(0, x.GapSMP)
     End Sub
