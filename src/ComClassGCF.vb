@@ -79,7 +79,7 @@ Public Class ComClassGCF
             swapBytes(0) = r.ReadByte()
             fs.Seek(ijk + 9, SeekOrigin.Begin)
             swapBytes(1) = r.ReadByte()
-            fpts = Asc(Chr(swapBytes(0))) * 256 + Asc(Chr(swapBytes(1)))
+            fpts = swapBytes(0) * 256 + swapBytes(1)
 
             fpts2 = fpts
             ' Assigning to an Integer rounds, so subtracting 0.1 turns the halving into a floor.
@@ -91,7 +91,7 @@ Public Class ComClassGCF
             swapBytes(0) = r.ReadByte()
             fs.Seek(ijk + 11, SeekOrigin.Begin)
             swapBytes(1) = r.ReadByte()
-            byte_loc = Asc(Chr(swapBytes(0))) * 256 + Asc(Chr(swapBytes(1)))
+            byte_loc = swapBytes(0) * 256 + swapBytes(1)
 
 
             ' The low bit left over from halving the day field is bit 17 of the seconds of day.
@@ -117,7 +117,7 @@ Public Class ComClassGCF
             If ijk = 0 And InfONLY = True Then
                 fs.Seek(ijk + 13, SeekOrigin.Begin)
                 swapBytes(0) = r.ReadByte()
-                SPS = Asc(Chr(swapBytes(0)))
+                SPS = swapBytes(0)
                 ' A code not listed is kept as the rate itself, so a byte of 100 means 100 samples
                 ' per second. The same table appears below and in ReadGCFsysinfo, and all three
                 ' must agree.
@@ -155,7 +155,7 @@ Public Class ComClassGCF
                 If DateDiff(DateInterval.Second, bDateIN, docDate) < DurationSEC Then
                     fs.Seek(ijk + 13, SeekOrigin.Begin)
                     swapBytes(0) = r.ReadByte()
-                    SPS = Asc(Chr(swapBytes(0)))
+                    SPS = swapBytes(0)
                     ' A block with rate code 0 is skipped and does not advance gcfDate.
                     If SPS = 0 Then GoTo nextOne
                     Select Case SPS
@@ -183,13 +183,13 @@ Public Class ComClassGCF
 
                     fs.Seek(ijk + 14, SeekOrigin.Begin)
                     swapBytes(0) = r.ReadByte()
-                    N32 = Asc(Chr(swapBytes(0)))
+                    N32 = swapBytes(0)
                     'Get the packet usable length
                     fs.Seek(ijk + 15, SeekOrigin.Begin)
                     swapBytes(0) = r.ReadByte()
 
 
-                    NBIT = Asc(Chr(swapBytes(0))) 'total obs per block :NOTE: If it is gt 2 it requires reading and taking diff vals
+                    NBIT = swapBytes(0) 'total obs per block :NOTE: If it is gt 2 it requires reading and taking diff vals
                     ' N32 is the number of samples per 4-byte record and NBIT the number of
                     ' records. For example, N32 = 2 and NBIT = 250 give 500 samples. N32 values
                     ' other than 1, 2 or 4 store only FSMP.
@@ -331,7 +331,7 @@ oops:
             stream_id = get_36_string(stream_idC)
             fs.Seek(13, SeekOrigin.Begin)
             swapBytes(0) = r.ReadByte()
-            SPS = Asc(Chr(swapBytes(0)))
+            SPS = swapBytes(0)
             Select Case SPS
                 Case 171
                     SPS = 400
