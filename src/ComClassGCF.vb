@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 
 <ComClass(ComClassGCF.ClassId, ComClassGCF.InterfaceId, ComClassGCF.EventsId)> _
 Public Class ComClassGCF
@@ -26,11 +25,11 @@ Public Class ComClassGCF
            ByRef stnArray() As String, ByRef stnNotFound As Boolean, ByVal useStnList As Boolean, _
            ByVal InfONLY As Boolean, ByRef hata As Boolean, Optional ByRef GapSMP As Integer = -1)
 
-        Dim swapBytes(0 To 2) As Byte, docDate As Date, argErr As Boolean
+        Dim swapBytes(0 To 2) As Byte, docDate As Date
         Dim fs As New FileStream(inFile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim r As New BinaryReader(fs)
         Dim gcfDate As Date, i As Long, j As Long, MN As Integer, DY As Integer, HR As Integer, MI As Integer, SC As Single, YR As Integer, L1 As Integer, a As Integer, N32 As Integer, N8 As SByte, N16 As Short, D32 As Integer, FSMP As Integer, ijk2 As Long, flen As Long
-        Dim Time1 As Double, DTSMP As Double, DSMP As Single, NBIT As Integer, Gap As Integer
+        Dim Time1 As Double, DTSMP As Double, NBIT As Integer, Gap As Integer
         Dim dmyStr As String, sid As String
 
         hata = False
@@ -320,8 +319,6 @@ oops:
         Dim swapBytes(0 To 2) As Byte
         Dim fs As New FileStream(inFile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim r As New BinaryReader(fs)
-        Dim docDate As Date, i As Integer, j As Integer, MN As Integer, DY As Integer, HR As Integer, SC As Single, YR As Integer, L1 As Long, a As Integer, N32 As Integer, N8 As SByte, N16 As Short, ijk2 As Long, flen As Long
-        Dim DTSMP As Double, DSMP As Single, NBIT As Integer, Gap As Integer
 
         Try
             fs.Seek(0, SeekOrigin.Begin)
@@ -439,11 +436,8 @@ oops:
     Private Function base36encode(ByVal inputNumber As Int32) As String
         'A negative number should have an absolute value
         'in order to proceed with conversion
-        Dim output As Integer = 0
-        Dim remainder As Integer = 0
         Dim basechars As String = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ"
         Dim lstChars() As Char = basechars.ToCharArray()
-        Dim final As New System.Text.StringBuilder()
         inputNumber = Math.Abs(inputNumber)
         If (inputNumber < 36) Then
             Return lstChars(inputNumber).ToString
@@ -461,7 +455,7 @@ oops:
     Private Sub TimeInSeconds(ByRef YearX As Integer, ByRef MTH As Integer, ByRef DayX As Integer, _
         ByRef HR As Integer, ByRef MinX As Long, ByRef SECS As Single, ByRef MSECS As Double)
         'Compute time in Seconds...
-        Dim YR1 As Integer, LEAP As Integer, n4, N365, DOYdmy As Integer
+        Dim YR1 As Integer, LEAP As Integer, DOYdmy As Integer
         Dim YearY As Integer
         YearY = YearX
         If YearX >= 1900 Then YearY = YearX - 1900
