@@ -29,7 +29,7 @@ Public Class ComClassGCF
         Dim fs As New FileStream(inFile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim r As New BinaryReader(fs)
         Dim gcfDate As Date, i As Long, j As Long, MN As Integer, DY As Integer, HR As Integer, MI As Integer, SC As Single, YR As Integer, L1 As Integer, a As Integer, N32 As Integer, N8 As SByte, N16 As Short, D32 As Integer, FSMP As Integer, ijk2 As Long, flen As Long
-        Dim Time1 As Double, DTSMP As Double, NBIT As Integer, Gap As Integer
+        Dim Time1 As Double, DTSMP As Double, numRecords As Integer, Gap As Integer
         Dim dmyStr As String, sid As String
 
         hata = False
@@ -48,8 +48,8 @@ Public Class ComClassGCF
         GapSMP = 0
         Dim packs As Long = 0
         Dim segCount As Integer = 0, blkCount As Integer = 0
-        Dim ijk As Long, fpts As Integer, gapsec As Integer, byte_loc As Integer, fpts2 As Integer, numSMP As Integer
-        Dim sinceGap As Integer = 0
+        Dim ijk As Long, fpts As Integer, gapsec As Integer, daySeconds As Integer, fpts2 As Integer, numSMP As Integer
+        Dim sampleCount As Integer = 0
 
         flen = FileLen(inFile)
         If Not useStnList Then stnNotFound = False
@@ -90,21 +90,21 @@ Public Class ComClassGCF
             swapBytes(0) = r.ReadByte()
             fs.Seek(ijk + 11, SeekOrigin.Begin)
             swapBytes(1) = r.ReadByte()
-            byte_loc = swapBytes(0) * 256 + swapBytes(1)
+            daySeconds = swapBytes(0) * 256 + swapBytes(1)
 
 
             ' The low bit left over from halving the day field is bit 17 of the seconds of day.
             ' For example, a field of 7 gives a = 1, which adds 65536 s.
             a = fpts2 - fpts * 2
             If a = 1 Then
-                byte_loc = byte_loc + 65536
+                daySeconds = daySeconds + 65536
             End If
 
             ' Block times count from the TimeInSeconds value of the epoch passed here, plus whole
             ' days and the seconds of day.
             TimeInSeconds(1989, 11, 17, 0, 0, 0, Time1)
 
-            Time1 = Time1 + fpts * 24 * 3600.0 + byte_loc
+            Time1 = Time1 + fpts * 24 * 3600.0 + daySeconds
             SecsToDate(Time1, YR, DOY, MN, DY, HR, MI, SC)
             docDate = YR & "." & MN & "." & DY & " " & HR & ":" & MI & ":" & Format(SC, "00")
 
@@ -188,11 +188,11 @@ Public Class ComClassGCF
                     swapBytes(0) = r.ReadByte()
 
 
-                    NBIT = swapBytes(0) 'total obs per block :NOTE: If it is gt 2 it requires reading and taking diff vals
-                    ' N32 is the number of samples per 4-byte record and NBIT the number of
-                    ' records. For example, N32 = 2 and NBIT = 250 give 500 samples. N32 values
+                    numRecords = swapBytes(0)
+                    ' N32 is the number of samples per 4-byte record. For example, N32 = 2 and
+                    ' numRecords = 250 give 500 samples. N32 values
                     ' other than 1, 2 or 4 store only FSMP.
-                    numSMP = N32 * NBIT
+                    numSMP = N32 * numRecords
                     Call TimeInSeconds(YR, MN, DY, HR, MI, SC, Time1)
 
                     ' A new segment is counted only when both the system id and the stream id
@@ -207,8 +207,8 @@ Public Class ComClassGCF
                         ' The start code is the year, then two-digit month, day, hour and minute,
                         ' then seconds as 00.000.
                         StartDateCode = YR & Format(MN, "00") & Format(DY, "00") & Format(HR, "00") & Format(MI, "00") & Format(SC, "00.000")
-                        If sinceGap > 0 Then
-                            gapsec = sinceGap
+                        If sampleCount > 0 Then
+                            gapsec = sampleCount
                             StartDateCode = YR & Format(MN, "00") & Format(DY, "00") & Format(HR, "00") & Format(MI, "00") & Format(SC, "00.000")
                         End If
                         sid = system_id
@@ -218,15 +218,15 @@ Public Class ComClassGCF
                     packs = packs + 1
 
                     blkCount = blkCount + 1
-                    If sinceGap > 0 And Time1 <> DTSMP Then
+                    If sampleCount > 0 And Time1 <> DTSMP Then
                         ' Missing time between blocks becomes marker samples. At 100 sps, a block
                         ' starting 2.5 s after DTSMP adds 250. A block starting early gives a
                         ' negative Gap, which writes no markers but still lowers GapSMP.
                         Gap = CInt(SPS * (Time1 - DTSMP))
                         GapSMP = GapSMP + Gap
                         For j = 1 To Gap
-                            datBuf(sinceGap) = -2147483647
-                            sinceGap = sinceGap + 1
+                            datBuf(sampleCount) = -2147483647
+                            sampleCount = sampleCount + 1
                         Next j
                     End If
                     fs.Seek(ijk + 16, SeekOrigin.Begin)
@@ -235,13 +235,13 @@ Public Class ComClassGCF
                     FSMP = r.ReadInt32()
                     FSMP = swapArrayReverse32(FSMP)
 
-                    ' L1 is the 32-bit value directly after the NBIT data records.
-                    fs.Seek(ijk + NBIT * 4 + 20, SeekOrigin.Begin)
+                    ' L1 is the 32-bit value directly after the numRecords data records.
+                    fs.Seek(ijk + numRecords * 4 + 20, SeekOrigin.Begin)
                     L1 = r.ReadInt32()
                     L1 = swapArrayReverse32(L1) 'springs back in 32 bit reversed order
 
-                    datBuf(sinceGap) = FSMP
-                    sinceGap = sinceGap + 1
+                    datBuf(sampleCount) = FSMP
+                    sampleCount = sampleCount + 1
 
                     ' Expected start of the next block. For example, 500 samples at 100 sps put it
                     ' 5 s after Time1.
@@ -258,8 +258,8 @@ Public Class ComClassGCF
                                 fs.Seek(ijk2, SeekOrigin.Begin)
                                 D32 = r.ReadInt32()
                                 D32 = swapArrayReverse32(D32)
-                                datBuf(sinceGap) = datBuf(sinceGap - 1) + D32
-                                sinceGap = sinceGap + 1
+                                datBuf(sampleCount) = datBuf(sampleCount - 1) + D32
+                                sampleCount = sampleCount + 1
                             Next ijk2
                         Case 2
                             For ijk2 = ijk + 22 To ijk + 22 + (numSMP - 2) * 2 Step 2
@@ -267,16 +267,16 @@ Public Class ComClassGCF
                                 fs.Seek(ijk2, SeekOrigin.Begin)
                                 N16 = r.ReadInt16()
                                 N16 = swapArrayReverse16(N16)
-                                datBuf(sinceGap) = datBuf(sinceGap - 1) + N16
-                                sinceGap = sinceGap + 1
+                                datBuf(sampleCount) = datBuf(sampleCount - 1) + N16
+                                sampleCount = sampleCount + 1
                             Next ijk2
                         Case 4
                             For ijk2 = ijk + 21 To ijk + 21 + (numSMP - 2) Step 1
                                 fs.Seek(ijk2, SeekOrigin.Begin)
                                 N8 = r.ReadSByte()
 
-                                datBuf(sinceGap) = datBuf(sinceGap - 1) + N8
-                                sinceGap = sinceGap + 1
+                                datBuf(sampleCount) = datBuf(sampleCount - 1) + N8
+                                sampleCount = sampleCount + 1
                             Next ijk2
                     End Select
                     gcfDate = docDate
@@ -290,15 +290,15 @@ nextOne:
         fs.Close()
 
         ' Trims the buffer to the samples written. With none written, dmyDat gets an empty array.
-        ReDim Preserve datBuf(0 To sinceGap - 1)
+        ReDim Preserve datBuf(0 To sampleCount - 1)
         dmyDat = datBuf
         If GapSMP <> -1 Then
             ' Adds the samples missing from the full window. For example, 60 s at 100 sps with
             ' 5800 decoded adds 200.
-            GapSMP = GapSMP + DurationSEC * SPS - sinceGap
+            GapSMP = GapSMP + DurationSEC * SPS - sampleCount
         End If
 
-        sinceGap = sinceGap - 1
+        sampleCount = sampleCount - 1
         Exit Sub
 
 oops:
